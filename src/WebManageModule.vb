@@ -1,0 +1,39 @@
+Imports POSTypeClass.POSReportTypeClass
+Imports POSTypeClass.POSConstantParameter
+Imports POSMySQL.POSControl
+Imports POSDBSQLFront.POSDBSQLControlClass
+Imports FrontUtil
+Imports POSMainManageTransaction
+Imports POSMainManageTransaction.POSMainManageTransactionClass
+Imports POSMainManageTransaction.POSCusManageTransactionClass
+Imports POSMainManageTransaction.POSSetupManageTransactionClass
+Imports POSMainManageTransaction.POSReportManageTransactionClass
+Imports POSFrontReport.POSReportDataClass
+Imports POSPrintJobOrder.POSJobOrdertypeclass
+Imports POSPrintJobOrder.POSJobOrderSqlClass
+Imports System.Drawing.Printing
+Imports pRoMiSe.UtilityClass
+
+''' <summary>
+''' ClassGlobalVariable imports this module, so its members are callable there without
+''' qualification.
+''' </summary>
+Module WebManageModule
+
+
+    ''' <summary>
+    ''' Results come back through the ByRef parameters: the voucher or coupon numbers with their
+    ''' expiry dates, the points redeemed, the member's current points and a resultText message. The
+    ''' Boolean return reports the outcome.
+    ''' </summary>
+    Friend Function RedeemListOfVoucherCouponNumberFromWebService(ByVal clsVariable As ClassGlobalVariable _
+                                                    , ByVal memberID As Integer, ByVal shopID As Integer _
+                                                    , ByVal staffID As Integer, ByVal voucherTypeID As Integer _
+                                                    , ByVal currentDate As Date, ByVal noCreateCouponVoucher As Integer _
+                                                    , ByRef voucherCouponExpireDate() As Date, ByRef voucherCouponNo() As String _
+                                                    , ByRef redeemPoint As Decimal, ByRef currentPoint As Decimal _
+                                                    , ByRef resultText As String) As Boolean
+
+
+    End Function
+End Module
