@@ -350,8 +350,8 @@ Module ExportDataForMPOS
                     dtFixCommentData.Rows(i).Item("CommentCode") = ""
                 End If
 
-                dr2 = dtTemp.Select("ProductCode = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(dtFixCommentData.Rows(i).Item("ProductCode") & "'"))
-                dr4 = dtTemp.Select("ProductCode = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(dtFixCommentData.Rows(i).Item("CommentCode") & "'"))
+                dr2 = dtTemp.Select("ProductCode = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(dtFixCommentData.Rows(i).Item("ProductCode")) & "'")
+                dr4 = dtTemp.Select("ProductCode = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(dtFixCommentData.Rows(i).Item("CommentCode")) & "'")
                 ' Pairs are skipped when either code is unknown. The comment is itself a product,
                 ' found by its code, and its ProductID becomes CommentID. Only the first product
                 ' with each code is used.
@@ -485,8 +485,8 @@ Module ExportDataForMPOS
                     dtFixCommentData.Rows(i).Item("CommentCode") = ""
                 End If
 
-                dr2 = dtTemp.Select("ProductCode = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(dtFixCommentData.Rows(i).Item("ProductCode") & "'"))
-                dr4 = dtTemp.Select("ProductCode = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(dtFixCommentData.Rows(i).Item("CommentCode") & "'"))
+                dr2 = dtTemp.Select("ProductCode = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(dtFixCommentData.Rows(i).Item("ProductCode")) & "'")
+                dr4 = dtTemp.Select("ProductCode = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(dtFixCommentData.Rows(i).Item("CommentCode")) & "'")
                 If dr2.Length = 0 Or dr4.Length = 0 Then Continue For
 
                 dr = dtmain.NewRow

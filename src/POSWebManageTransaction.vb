@@ -178,8 +178,7 @@ Public Class POSWebManageTransaction
 
         Dim authorizeData As Data_POSAuthorize = ReturnReasonData(moveReasonText, moveReasonID)
         If manTran.WebService_MoveTableFromTableID(fromTableID, toTableID, authorizeData, resultID, resultText) = False Then
-            '*** error
-            Return 0
+            Return resultID
         End If
 
         Return resultID
@@ -210,8 +209,7 @@ Public Class POSWebManageTransaction
 
         Dim authorizeData As Data_POSAuthorize = ReturnReasonData(combineReasonText, combineReasonID)
         If manTran.WebService_CombineTableFromTableID(combineFromTableID, combineWithTableID, authorizeData, resultID, resultText) = False Then
-            '*** error
-            Return 0
+            Return resultID
         End If
 
         Return resultID
@@ -237,8 +235,7 @@ Public Class POSWebManageTransaction
 
         Dim authorizeData As Data_POSAuthorize = ReturnReasonData(splitReasonText, splitReasonID)
         If manTran.WebService_SplitCombinedTableFromTableID(transactionID, computerID, splitTableID, authorizeData, resultID, resultText) = False Then
-            '*** error
-            Return 0
+            Return resultID
         End If
 
         Return resultID
