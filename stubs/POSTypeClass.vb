@@ -185,8 +185,7 @@ Namespace POSTypeClass
                                               For Each line As String() In lines
                                                   e.Graphics.DrawString(line(0), font, Brushes.Black, e.MarginBounds.Left, y)
                                                   e.Graphics.DrawString(line(1), font, Brushes.Black, e.MarginBounds.Left + width / 3, y)
-                                                  Dim rightWidth As Single = e.Graphics.MeasureString(line(2), font).Width
-                                                  e.Graphics.DrawString(line(2), font, Brushes.Black, e.MarginBounds.Right - rightWidth, y)
+                                                  e.Graphics.DrawString(line(2), font, Brushes.Black, e.MarginBounds.Left + width * 2 / 3, y)
                                                   y += font.GetHeight(e.Graphics)
                                               Next
                                           End Using
