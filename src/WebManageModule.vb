@@ -39,14 +39,14 @@ Module WebManageModule
 
     ''' <summary>
     ''' Points the language texts at the tablet web service's language file, named in the program
-    ''' property row. Without a name the texts keep their defaults.
+    ''' property row that clsUtilData.SetPOSMainProperty has loaded. Without a name the texts keep
+    ''' their defaults.
     ''' </summary>
     Friend Sub SetLanguageXMLFileFromTabletWebService(ByVal dbUtil As CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection)
-        Dim dtProperty As DataTable = dbUtil.List("SELECT LanguageXMLFile FROM ProgramProperty ORDER BY ProgramID LIMIT 1", objCnn)
-        If dtProperty.Rows.Count = 0 OrElse IsDBNull(dtProperty.Rows(0).Item("LanguageXMLFile")) Then
+        If IsDBNull(clsUtilData.POSMainProperty.Item("LanguageXMLFile")) Then
             POSLanguageFunction.LanguageXMLFile = ""
         Else
-            POSLanguageFunction.LanguageXMLFile = CStr(dtProperty.Rows(0).Item("LanguageXMLFile"))
+            POSLanguageFunction.LanguageXMLFile = CStr(clsUtilData.POSMainProperty.Item("LanguageXMLFile"))
         End If
     End Sub
 End Module
