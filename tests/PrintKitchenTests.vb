@@ -10,15 +10,12 @@ Public Class PrintKitchenTests
     End Sub
 
     Private Shared Function NewPdf(ByVal before As String()) As String
-        Dim pdfFolder As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
         For i As Integer = 1 To 120
-            If IO.Directory.Exists(pdfFolder) Then
-                Dim added = IO.Directory.GetFiles(pdfFolder, "*.pdf").Except(before).ToArray()
-                If added.Length > 0 Then
-                    Threading.Thread.Sleep(1000)
-                    Dim text As New Diagnostics.ProcessStartInfo("pdftotext", """" & added(0) & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-                    Return Diagnostics.Process.Start(text).StandardOutput.ReadToEnd()
-                End If
+            Dim added = PdfFiles().Except(before).ToArray()
+            If added.Length > 0 Then
+                Threading.Thread.Sleep(1000)
+                Dim text As New Diagnostics.ProcessStartInfo("pdftotext", """" & added(0) & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+                Return Diagnostics.Process.Start(text).StandardOutput.ReadToEnd()
             End If
             Threading.Thread.Sleep(500)
         Next
