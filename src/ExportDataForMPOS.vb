@@ -138,7 +138,7 @@ Module ExportDataForMPOS
                 If strTemp.Chars(0) = "," Then
                     strTemp = Mid(strTemp, 2)
                 End If
-                If strTemp.Chars(strTemp.Length - 1) = "," Then
+                If strTemp.EndsWith(",") Then
                     strTemp = Mid(strTemp, 1, Len(strTemp) - 1)
                 End If
             End If
@@ -154,7 +154,7 @@ Module ExportDataForMPOS
                 If strTemp.Chars(0) = "," Then
                     strTemp = Mid(strTemp, 2)
                 End If
-                If strTemp.Chars(strTemp.Length - 1) = "," Then
+                If strTemp.EndsWith(",") Then
                     strTemp = Mid(strTemp, 1, Len(strTemp) - 1)
                 End If
             End If
