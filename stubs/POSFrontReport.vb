@@ -7,12 +7,10 @@ Namespace POSFrontReport
     Public Class POSDisplayFrontReport
         Private ReadOnly dbUtil As CDBUtil
         Private ReadOnly conn As MySqlConnection
-        Private ReadOnly staffData As DataRow
 
         Public Sub New(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, ByVal staffData As DataRow)
             Me.dbUtil = dbUtil
             Me.conn = conn
-            Me.staffData = staffData
         End Sub
 
         Public Function GetOrderSummaryListByOrderName(ByVal transactionID As Integer, ByVal computerID As Integer, ByVal isLiveOrderOnly As Boolean, ByRef summaryOrderList As List(Of Data_DisplayOrderSummary), ByRef resultText As String) As Boolean

@@ -16,12 +16,10 @@ Namespace POSMainManageTransaction
 
         Private ReadOnly dbUtil As CDBUtil
         Private ReadOnly conn As MySqlConnection
-        Private ReadOnly isWebService As Boolean
 
         Public Sub New(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, ByVal isWebService As Boolean)
             Me.dbUtil = dbUtil
             Me.conn = conn
-            Me.isWebService = isWebService
         End Sub
 
         Private ReadOnly Property ShopID As Integer

@@ -8,12 +8,10 @@ Namespace POSPrintJobOrder
     Public Class POSPrintJobOrder
         Private ReadOnly dbUtil As CDBUtil
         Private ReadOnly conn As MySqlConnection
-        Private ReadOnly isWebService As Boolean
 
         Public Sub New(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, ByVal isWebService As Boolean)
             Me.dbUtil = dbUtil
             Me.conn = conn
-            Me.isWebService = isWebService
         End Sub
 
         Private Function GroupLines(ByVal transactionID As Integer, ByVal computerID As Integer, ByVal groupOfPrintNo As String) As List(Of PrintDataListToPrinter_Data)
