@@ -226,14 +226,14 @@ Module ExportDataForMPOS
         Dim dtmain, dtOverWrite, dtTemp, dtFixCommentData As DataTable
         Dim dr2(), dr4() As DataRow
         Dim strKeyID() As String
-        Dim oldText As String
+        Dim stageText As String
         ' The server clock is read once, so every table in this export carries the same
         ' UpdateDate, and current prices are chosen by the server's date rather than the local
         ' machine's.
         Dim currentServerDateTime As Date = GetServerCurrentDateTime(dbUtil, conn)
         Dim currentDate As Date = currentServerDateTime.Date
         Dim currentDateString As String = GetDateTimeStringforMPOS(currentServerDateTime)
-        oldText = ""
+        stageText = ""
         Dim dtMappingMPOS As DataTable
         ' Without the mapping table an empty one is used, and all tables keep their POS column
         ' names.
@@ -245,9 +245,8 @@ Module ExportDataForMPOS
 
         dsResultProductSet = New DataSet
         Try
-            ' oldText names the current stage. It is prefixed to the error text if any step below
-            ' throws.
-            oldText = "Set UpdateDate and OverWrite for ProductGroup "
+            ' The current stage is prefixed to the error text if any step below throws.
+            stageText = "Set UpdateDate and OverWrite for ProductGroup "
             dtmain = dsExportProductData.Tables("ProductGroup").Copy
             dtOverWrite = dsExportProductData.Tables("ProductGroupOverWrite").Copy
             ReDim strKeyID(0)
@@ -257,7 +256,7 @@ Module ExportDataForMPOS
             dtmain.TableName = "ProductGroup"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set UpdateDate and OverWrite for ProductDept "
+            stageText = "Set UpdateDate and OverWrite for ProductDept "
             dtmain = dsExportProductData.Tables("ProductDept").Copy
             dtOverWrite = dsExportProductData.Tables("ProductDeptOverWrite").Copy
             ReDim strKeyID(0)
@@ -267,7 +266,7 @@ Module ExportDataForMPOS
             dtmain.TableName = "ProductDept"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for Products "
+            stageText = "Set data for Products "
             dtmain = dsExportProductData.Tables("Products").Copy
             dtOverWrite = dsExportProductData.Tables("ProductShopOverWrite").Copy
             ReDim strKeyID(0)
@@ -278,7 +277,7 @@ Module ExportDataForMPOS
             dtmain.TableName = "Products"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for ProductPrice "
+            stageText = "Set data for ProductPrice "
             dtmain = dsExportProductData.Tables("ProductPrice").Copy
             dtOverWrite = dsExportProductData.Tables("ProductPriceOverWrite").Copy
             ReDim strKeyID(0)
@@ -300,7 +299,7 @@ Module ExportDataForMPOS
             dtmain.TableName = "ProductPrice"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for PComponentGroup "
+            stageText = "Set data for PComponentGroup "
             dtmain = dsExportProductData.Tables("PComponentGroup").Copy
             dtOverWrite = dsExportProductData.Tables("PComponentGroupOverWrite").Copy
             ReDim strKeyID(2)
@@ -319,7 +318,7 @@ Module ExportDataForMPOS
             dtmain.TableName = "PComponentGroup"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for ProductComponent "
+            stageText = "Set data for ProductComponent "
             dtmain = dsExportProductData.Tables("ProductComponent").Copy
             dtOverWrite = dsExportProductData.Tables("ProductComponentOverWrite").Copy
             ReDim strKeyID(1)
@@ -331,7 +330,7 @@ Module ExportDataForMPOS
             dtmain.TableName = "ProductComponent"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for CommentProduct "
+            stageText = "Set data for CommentProduct "
             dtmain = New DataTable
             dtmain.Columns.Add("ProductID", System.Type.GetType("System.Int32"))
             dtmain.Columns.Add("CommentID", System.Type.GetType("System.Int32"))
@@ -365,7 +364,7 @@ Module ExportDataForMPOS
             dtmain.TableName = "CommentProduct"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for CommentTransDept "
+            stageText = "Set data for CommentTransDept "
             dtmain = New DataTable
             dtmain.Columns.Add("ProductDeptID", System.Type.GetType("System.Int32"))
             dtmain.Columns.Add("ProductDeptCode", System.Type.GetType("System.String"))
@@ -386,7 +385,7 @@ Module ExportDataForMPOS
             dtmain.TableName = "CommentTransDept"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for CommentTransItem "
+            stageText = "Set data for CommentTransItem "
             dtmain = New DataTable
             dtmain.Columns.Add("CommentDeptID", System.Type.GetType("System.Int32"))
             dtmain.Columns.Add("CommentItemID", System.Type.GetType("System.Int32"))
@@ -409,12 +408,12 @@ Module ExportDataForMPOS
             dtmain.TableName = "CommentTransItem"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for SaleMode "
+            stageText = "Set data for SaleMode "
             dtmain = dsExportProductData.Tables("SaleMode").Copy
             dtmain.TableName = "SaleMode"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for MenuCommentGroup "
+            stageText = "Set data for MenuCommentGroup "
             dtmain = New DataTable
             dtmain.Columns.Add("MenuCommentGroupID", System.Type.GetType("System.Int32"))
             dtmain.Columns.Add("MenuCommentGroupName_0", System.Type.GetType("System.String"))
@@ -434,7 +433,7 @@ Module ExportDataForMPOS
             dtmain.TableName = "MenuCommentGroup"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for MenuComment"
+            stageText = "Set data for MenuComment"
             dtmain = New DataTable
             dtmain.Columns.Add("MenuCommentID", System.Type.GetType("System.Int32"))
             dtmain.Columns.Add("MenuCommentGroupID", System.Type.GetType("System.Int32"))
@@ -468,7 +467,7 @@ Module ExportDataForMPOS
             dtmain.TableName = "MenuComment"
             dsResultProductSet.Tables.Add(dtmain)
 
-            oldText = "Set data for MenuFixComment "
+            stageText = "Set data for MenuFixComment "
             dtmain = New DataTable
             dtmain.Columns.Add("MenuItemID", System.Type.GetType("System.Int32"))
             dtmain.Columns.Add("MenuCommentID", System.Type.GetType("System.Int32"))
@@ -498,7 +497,7 @@ Module ExportDataForMPOS
             dsResultProductSet.Tables.Add(dtmain)
 
             '//// Update ProductPrice in Products
-            oldText = "Update ProductPrice In Products Table"
+            stageText = "Update ProductPrice In Products Table"
             dtmain = dsExportProductData.Tables("CompanyProfile")
             ' Defaults to 7 when no CompanyProfile row matches shopID. If several rows match, the
             ' last one wins.
@@ -594,7 +593,7 @@ Module ExportDataForMPOS
             dtmain = dsResultProductSet.Tables("MenuFixComment")
             MappingColumnNameToMPOSColumnName(dtmain, dtMappingMPOS, TABLETYPE_EXPORTPRODUCT_MENUFIXCOMMENT, strKeyID)
         Catch ex As Exception
-            resultText = oldText & " : " & ex.ToString
+            resultText = stageText & " : " & ex.ToString
             PrepareAllProductSetForWebService = False
             Exit Function
         End Try
