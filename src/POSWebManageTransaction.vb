@@ -177,10 +177,7 @@ Public Class POSWebManageTransaction
         Dim manTran As New POSMainManageTransaction.POSMainManageTransaction(dbUtil, conn, True)
 
         Dim authorizeData As Data_POSAuthorize = ReturnReasonData(moveReasonText, moveReasonID)
-        If manTran.WebService_MoveTableFromTableID(fromTableID, toTableID, authorizeData, resultID, resultText) = False Then
-            Return resultID
-        End If
-
+        manTran.WebService_MoveTableFromTableID(fromTableID, toTableID, authorizeData, resultID, resultText)
         Return resultID
     End Function
 #End Region
@@ -208,10 +205,7 @@ Public Class POSWebManageTransaction
         Dim manTran As New POSMainManageTransaction.POSMainManageTransaction(dbUtil, conn, True)
 
         Dim authorizeData As Data_POSAuthorize = ReturnReasonData(combineReasonText, combineReasonID)
-        If manTran.WebService_CombineTableFromTableID(combineFromTableID, combineWithTableID, authorizeData, resultID, resultText) = False Then
-            Return resultID
-        End If
-
+        manTran.WebService_CombineTableFromTableID(combineFromTableID, combineWithTableID, authorizeData, resultID, resultText)
         Return resultID
     End Function
 
@@ -234,10 +228,7 @@ Public Class POSWebManageTransaction
         Dim manTran As New POSMainManageTransaction.POSMainManageTransaction(dbUtil, conn, True)
 
         Dim authorizeData As Data_POSAuthorize = ReturnReasonData(splitReasonText, splitReasonID)
-        If manTran.WebService_SplitCombinedTableFromTableID(transactionID, computerID, splitTableID, authorizeData, resultID, resultText) = False Then
-            Return resultID
-        End If
-
+        manTran.WebService_SplitCombinedTableFromTableID(transactionID, computerID, splitTableID, authorizeData, resultID, resultText)
         Return resultID
     End Function
 
