@@ -282,9 +282,7 @@ Public Class POSWebManageTransaction
     Public Shared Function DeleteOrderInTransaction(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, ByVal currentDate As Date, ByVal fromShopID As Int32, ByVal fromComputerID As Int32, ByVal staffID As Int32, ByVal transactionID As Int32, ByVal computerID As Int32, ByVal deleteOrderID() As Integer, ByVal deleteReasonText As String, ByVal deleteReasonID() As Integer, ByRef resultText As String) As Integer
         Dim clsVariable As New ClassGlobalVariable(dbUtil, conn, currentDate, fromShopID, fromComputerID, staffID)
         Dim manTran As New POSMainManageTransaction.POSMainManageTransaction(dbUtil, conn, True)
-        Dim authorizeData As New Data_POSAuthorize
-
-        authorizeData = ReturnReasonData(deleteReasonText, deleteReasonID)
+        Dim authorizeData As Data_POSAuthorize = ReturnReasonData(deleteReasonText, deleteReasonID)
 
         Dim resultID As Integer
         Dim transDetail As New Data_TransactionDetail
@@ -344,9 +342,7 @@ Public Class POSWebManageTransaction
     Public Shared Function DeleteOrderInTransactionWithAmount(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, ByVal currentDate As Date, ByVal fromShopID As Int32, ByVal fromComputerID As Int32, ByVal staffID As Int32, ByVal transactionID As Int32, ByVal computerID As Int32, ByVal deleteOrderID() As Integer, ByVal deleteAmount() As Decimal, ByVal deleteReasonText As String, ByVal deleteReasonID() As Integer, ByRef resultText As String) As Integer
         Dim clsVariable As New ClassGlobalVariable(dbUtil, conn, currentDate, fromShopID, fromComputerID, staffID)
         Dim manTran As New POSMainManageTransaction.POSMainManageTransaction(dbUtil, conn, True)
-        Dim authorizeData As New Data_POSAuthorize
-
-        authorizeData = ReturnReasonData(deleteReasonText, deleteReasonID)
+        Dim authorizeData As Data_POSAuthorize = ReturnReasonData(deleteReasonText, deleteReasonID)
 
         Dim resultID As Integer
         Dim transDetail As New Data_TransactionDetail
