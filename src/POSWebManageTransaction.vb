@@ -419,7 +419,7 @@ Public Class POSWebManageTransaction
         Else
             printerName = clsUtilData.PrintDocumentDefaultPrinter(printDoc.PrinterSettings)
         End If
-        InsertErrorDetail(clsVariable.POSDBUtil, clsVariable.POSConn, "Set POSReceiptPrinter To PrinterName -> " & printerName & " For TransactionID = " & CStr(transactionID) & " AND ComputerID = " & CStr(computerID))
+        InsertErrorDetail(clsVariable.POSDBUtil, clsVariable.POSConn, "Set POSReceiptPrinter To PrinterName -> " & printerName & " For TransactionID = " & transactionID & " AND ComputerID = " & computerID)
 
         ' POSReceiptPrinter is not a local. It is set before the refresh and print calls, and
         ' the name stays set after this method returns.
@@ -782,8 +782,7 @@ Public Class POSWebManageTransaction
         dsProductData = New DataSet
 
         Try
-            Dim tempText As String = "Export Product Data For ShopID = " & exportToShopID & ", CurrentDate = " & Format(currentDate, "dd MM yyyy")
-            InsertErrorDetail(dbUtil, conn, tempText)
+            InsertErrorDetail(dbUtil, conn, "Export Product Data For ShopID = " & exportToShopID & ", CurrentDate = " & Format(currentDate, "dd MM yyyy"))
 
             Dim dateFrom As String = FormatDateForMySQL(currentDate.AddYears(-10))
             Dim dateUpto As String = FormatDateForMySQL(currentDate.AddYears(1))
