@@ -687,6 +687,7 @@ Public Class POSWebManageTransaction
         manTran.WebService_SetSeatNoToOrderData(setSeatID, orderID, transDetail, resultID, resultText)
         Return resultID
     End Function
+#End Region
 
 #Region "Apply Discount"
     Public Shared Function GetDiscountButtonList(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, ByVal currentDate As Date, ByVal fromShopID As Int32, ByVal fromComputerID As Int32, ByVal staffID As Int32, ByRef discountButtonList As List(Of Data_DiscountButtonForMobilePOS), ByRef resultText As String) As Integer
@@ -739,8 +740,6 @@ Public Class POSWebManageTransaction
         manTran.WebService_AppliedPromotionToTransaction(transactionID, computerID, promotionID, referenceNo, False, transDetail, tableInfo, resultID, resultText)
         Return resultID
     End Function
-#End Region
-
 #End Region
 
 #Region "Download Data"
