@@ -269,7 +269,6 @@ Public Class POSWebManageTransaction
         Dim authorizeData As Data_POSAuthorize = ReturnReasonData(moveReasonText, moveReasonID)
         Dim afterMoveTransDetail As New Data_TableDetail
         If manTran.WebService_MoveOrderToOtherTable(fromTableID, moveOrderList, toTableID, authorizeData, afterMoveTransDetail, resultID, resultText) = False Then
-            '*** error
             Return resultID
         End If
         afterMoveOrderTableID = afterMoveTransDetail.iTableID
