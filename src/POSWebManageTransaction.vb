@@ -267,11 +267,11 @@ Public Class POSWebManageTransaction
         Dim manTran As New POSMainManageTransaction.POSMainManageTransaction(dbUtil, conn, True)
 
         Dim authorizeData As Data_POSAuthorize = ReturnReasonData(moveReasonText, moveReasonID)
-        Dim afterMoveTransDetail As New Data_TableDetail
-        If manTran.WebService_MoveOrderToOtherTable(fromTableID, moveOrderList, toTableID, authorizeData, afterMoveTransDetail, resultID, resultText) = False Then
+        Dim afterMoveTableDetail As New Data_TableDetail
+        If manTran.WebService_MoveOrderToOtherTable(fromTableID, moveOrderList, toTableID, authorizeData, afterMoveTableDetail, resultID, resultText) = False Then
             Return resultID
         End If
-        afterMoveOrderTableID = afterMoveTransDetail.iTableID
+        afterMoveOrderTableID = afterMoveTableDetail.iTableID
         resultText = ""
         Return 0
     End Function
